@@ -529,7 +529,7 @@ Public Class PumpProtocol
         Private app_tankPercent As Byte
         Private app_timeout As Byte
         Private app_sensorFrequency As Integer
-        Private app_extraData As Byte()
+        Private app_extraData(3) As Byte
         Private dataReceived As Boolean
 #End Region        ' variables
 
@@ -874,10 +874,10 @@ Public Class PumpProtocol
 #End Region
 
 #Region "variables"
-        Private app_speedTable As Integer()
-        Private app_flowTable As Integer()
-        Private app_pressureTable As Integer()
-        Private app_temperatureTable As Integer()
+        Private app_speedTable(20) As Integer
+        Private app_flowTable(20) As Integer
+        Private app_pressureTable(20) As Integer
+        Private app_temperatureTable(20) As Integer
         Private dataValid As Boolean
 #End Region        ' variables
 
@@ -1056,8 +1056,8 @@ Public Class PumpProtocol
         Private sen_pulseCount As Integer
         Private sen_edgeCount As Integer
         Private sen_simulated As Boolean
-        Private sen_rawValues As Integer()
-        Private sen_temperatures As Double()
+        Private sen_rawValues(5) As Integer
+        Private sen_temperatures(2) As Double
         Private sen_primaryFrequency As Integer
         Private sen_secondaryFrequency As Integer
         Private sen_flow As Long
@@ -1073,7 +1073,7 @@ Public Class PumpProtocol
         Private sen_errorsB As Integer
         Private sen_errorsC As Integer
         Private sen_errorsD As Integer
-        Private sen_extraBytes As Byte()
+        Private sen_extraBytes(5) As Byte
         Private statusState As StatusFlags2
         Private sensorState As SensorFlags2
 #End Region        ' variables
@@ -1434,9 +1434,9 @@ Public Class PumpProtocol
 #End Region
 
 #Region "variables"
-        Private app_keyA As Byte()
-        Private app_keyB As Byte()
-        Private app_keyC As Byte()
+        Private app_keyA(5) As Byte
+        Private app_keyB(5) As Byte
+        Private app_keyC(5) As Byte
         ' # flags
         Private dataValid As Boolean
 #End Region        ' variables
@@ -1603,7 +1603,7 @@ Public Class PumpProtocol
         Private app_warningByte As Byte
         Private app_referenceRpm As Integer
         Private app_flowAlarm As Long
-        Private app_temperatureAlarm As Integer()
+        Private app_temperatureAlarm(1) As Integer
         Private app_operationByte As Byte
         Private app_minPercent As Byte
         Private app_minTemperature As Integer
