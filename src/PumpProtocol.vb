@@ -807,7 +807,7 @@ Public Class PumpProtocol
         Public Function Serialize() As Byte()
 
             ' 200-byte frame with only the first 28 bytes filled and the rest left zero. Any
-            ' exception, such as an unset ExtraData, returns Nothing.
+            ' exception, such as an ExtraData set to Nothing, returns Nothing.
             Dim byData(199) As Byte
             Dim bytePtr As Integer = 0
 
