@@ -418,7 +418,7 @@ Public Class BinaryCodec
         Dim myByte As Byte = Nothing
         If PositionCounter <= RawData.Length Then
             myByte = Convert.ToByte(RawData.Chars(PositionCounter))
-            For i As Integer = 1 To 4
+            For i As Integer = 0 To 3
                 If (myByte And 2 ^ i) = 2 ^ i Then
                     UInt12Value = CByte(UInt12Value + 2 ^ i)
                 End If

@@ -106,6 +106,8 @@ Public Class BinaryCodecTests
 
         Dim pos As Integer = 4
         Assert.Equal("äbc", BinaryCodec.ReadSubstring(raw, pos, 3))
+        Assert.Equal(CByte(10), BinaryCodec.ReadReversedLowBits(raw, pos))
+        Assert.Equal(7, pos)
         Assert.Equal(CByte(3), BinaryCodec.ReadReversedHighBits(raw, pos))
         Assert.Equal(8, pos)
         Assert.Null(BinaryCodec.ReadSubstring(raw, pos, 1))
