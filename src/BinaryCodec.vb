@@ -116,7 +116,7 @@ Public Class BinaryCodec
     Public Shared Function ReadByteFromString(ByVal RawData As String, ByRef PositionCounter As Integer) As Byte
         Dim b As Byte = Nothing
 
-        If Not (PositionCounter > RawData.Length) Then
+        If Not (PositionCounter >= RawData.Length) Then
             ' Code page 1252 maps each character to exactly one byte, so one character yields one
             ' byte.
             Dim code As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
@@ -393,7 +393,7 @@ Public Class BinaryCodec
     Public Shared Function ReadReversedHighBits(ByVal RawData As String, ByRef PositionCounter As Integer) As Byte
         Dim UInt12Value As Byte = Nothing
         Dim myByte As Byte = Nothing
-        If PositionCounter <= RawData.Length Then
+        If PositionCounter < RawData.Length Then
             Dim code As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
             Dim encodedBytes(1) As Byte
             code.GetBytes(RawData, PositionCounter, 1, encodedBytes, 0)
@@ -416,8 +416,8 @@ Public Class BinaryCodec
     Public Shared Function ReadReversedLowBits(ByVal RawData As String, ByRef PositionCounter As Integer) As Byte
         Dim UInt12Value As Byte = Nothing
         Dim myByte As Byte = Nothing
-        If PositionCounter <= RawData.Length Then
-            myByte = Convert.ToByte(RawData.Chars(PositionCounter))
+        If PositionCounter < RawData.Length Then
+            myByte = System.Text.Encoding.GetEncoding(1252).GetBytes(RawData.Substring(PositionCounter, 1))(0)
             For i As Integer = 0 To 3
                 If (myByte And 2 ^ i) = 2 ^ i Then
                     UInt12Value = CByte(UInt12Value + 2 ^ i)
@@ -483,7 +483,7 @@ Public Class BinaryCodec
             myInteger = myInteger Or BitNumber
         Else
             Dim ClearMask As Long = Nothing
-            ClearMask = (Long.MaxValue Xor BitNumber)
+            ClearMask = (Not BitNumber)
             myInteger = ClearMask And myInteger
         End If
         BitSource = myInteger
@@ -496,7 +496,7 @@ Public Class BinaryCodec
             myInteger = myInteger Or BitNumber
         Else
             Dim ClearMask As Integer = Nothing
-            ClearMask = (Integer.MaxValue Xor BitNumber)
+            ClearMask = (Not BitNumber)
             myInteger = ClearMask And myInteger
         End If
         BitSource = myInteger

@@ -130,12 +130,15 @@ Public Class PumpProtocol
             tmpStore2 = binaryReader.ReadBytes(CInt(fileInfo.Length) - 64)
         Catch
             Return Nothing
+        Finally
+            binaryReader.Close()
         End Try
 
         'transform block decryption
         Dim algorithm As System.Security.Cryptography.SymmetricAlgorithm = System.Security.Cryptography.SymmetricAlgorithm.Create()
         Dim aes As System.Security.Cryptography.ICryptoTransform = Nothing
         algorithm.KeySize = 256
+        algorithm.Padding = System.Security.Cryptography.PaddingMode.None
         ' The key must be 32 bytes to match KeySize 256, and the IV must match the algorithm's
         ' block size, or CreateDecryptor throws.
         aes = algorithm.CreateDecryptor(key, iv)

@@ -114,6 +114,21 @@ Public Class BinaryCodecTests
         Assert.Equal(8, pos)
     End Sub
 
+    <Fact>
+    Public Sub CharacterReadersAtTheEndAndAbove255()
+        ' Byte 9C (hex) is a character above 255 in code page 1252.
+        Dim raw As String = ""
+        BinaryCodec.AppendByteToString(&H9C, raw)
+        Dim pos As Integer = 0
+        Assert.Equal(CByte(12), BinaryCodec.ReadReversedLowBits(raw, pos))
+        Assert.Equal(CByte(9), BinaryCodec.ReadReversedHighBits(raw, pos))
+        ' Just past the last character: no data, and the position stays.
+        Assert.Equal(CByte(0), BinaryCodec.ReadReversedLowBits(raw, pos))
+        Assert.Equal(CByte(0), BinaryCodec.ReadReversedHighBits(raw, pos))
+        Assert.Equal(CByte(0), BinaryCodec.ReadByteFromString(raw, pos))
+        Assert.Equal(1, pos)
+    End Sub
+
 #End Region
 
 #Region "bits"

@@ -25,7 +25,8 @@ Public Class PumpProtocolTests
     Private Shared ReadOnly TestImage As Byte() = Enumerable.Range(0, 7168).Select(Function(i) CByte((i * 37 + i \ 64) Mod 256)).ToArray()
 
     ''' <summary>
-    ''' Writes the SHA-512 digest of the test image, then the image encrypted with AES-256-CBC.
+    ''' Writes the SHA-512 digest of the test image, then the image encrypted with AES-256-CBC
+    ''' without padding.
     ''' </summary>
     Private Shared Function WriteFirmwareFile(ByVal changeDigest As Boolean) As String
         Dim digest As Byte() = New SHA512Managed().ComputeHash(TestImage)
@@ -33,7 +34,7 @@ Public Class PumpProtocolTests
         Dim encrypted As Byte()
         Using algorithm As Aes = Aes.Create()
             algorithm.Mode = CipherMode.CBC
-            algorithm.Padding = PaddingMode.PKCS7
+            algorithm.Padding = PaddingMode.None
             encrypted = algorithm.CreateEncryptor(TestKey, TestIV).TransformFinalBlock(TestImage, 0, TestImage.Length)
         End Using
         Dim file As String = IO.Path.GetTempFileName()
