@@ -53,7 +53,6 @@ Public Class BinaryCodec
         If (PositionCounter + Length) <= RawData.Length Then
             For i As Integer = 0 To Length - 1
                 tmp = RawData.Chars(PositionCounter)
-                If tmp = Chr(0) Then tmp = Chr(0)
                 Select Case tmp
                     ' Maps NUL padding to spaces and turns the substitutes written by
                     ' WriteFixedString back into lowercase ü, ä, ö, ß and µ, so uppercase
@@ -67,7 +66,7 @@ Public Class BinaryCodec
                 End Select
                 ' The last character is always replaced by NUL, whatever was stored there.
                 If i = Length - 1 Then tmp = Chr(0)
-                myData &= CStr(tmp)
+                myData &= tmp
                 PositionCounter += 1
             Next
             Return myData
@@ -86,7 +85,7 @@ Public Class BinaryCodec
             If myString Is Nothing Then myString = ""
             For i As Integer = 0 To Length - 2
                 If (i < myString.Length) Then
-                    tmp = CChar(myString.Chars(i))
+                    tmp = myString.Chars(i)
                     Select Case tmp
                         ' Accented letters are replaced by single-character substitutes (read back
                         ' by ReadFixedString) or by their plain letter, which cannot be restored.
@@ -104,7 +103,7 @@ Public Class BinaryCodec
                 Else
                     tmp = Chr(0)
                 End If
-                RawData &= CStr(tmp)
+                RawData &= tmp
             Next
             RawData &= Chr(0)
         Catch ex As Exception
@@ -146,7 +145,7 @@ Public Class BinaryCodec
             Dim b(0) As Byte
             b(0) = myByte
             Dim code As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
-            RawData &= CStr(code.GetString(b, 0, 1))
+            RawData &= code.GetString(b, 0, 1)
         Catch ex As Exception
             ShowError(StringTable.Text92, ex)
         End Try
@@ -221,7 +220,7 @@ Public Class BinaryCodec
             bArray(0) = CByte(HIntegerVal)
             bArray(1) = CByte(LIntegerVal)
             Dim code As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
-            RawData = RawData & CStr(code.GetString(bArray, 0, 2))
+            RawData = RawData & code.GetString(bArray, 0, 2)
         Catch ex As Exception
             ShowError(StringTable.Text96, ex)
         End Try
@@ -351,7 +350,7 @@ Public Class BinaryCodec
             bArray(2) = CByte(L2Integer)
             bArray(3) = CByte(LInteger)
             Dim code As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
-            RawData = RawData & CStr(code.GetString(bArray, 0, 4))
+            RawData = RawData & code.GetString(bArray, 0, 4)
         Catch ex As Exception
             ShowError(StringTable.Text100, ex)
         End Try
@@ -398,7 +397,7 @@ Public Class BinaryCodec
             Dim encodedBytes(1) As Byte
             code.GetBytes(RawData, PositionCounter, 1, encodedBytes, 0)
             myByte = encodedBytes(0)
-            For i As Integer = 4 To 8 'only need the 4 most significant bits of the byte
+            For i As Integer = 4 To 7 'only need the 4 most significant bits of the byte
                 If (myByte And 2 ^ i) = 2 ^ i Then
                     UInt12Value = CByte(UInt12Value + 2 ^ (i - 4))
                 End If
@@ -434,7 +433,7 @@ Public Class BinaryCodec
     ''' </summary>
     Public Sub AppendNibbles(ByVal HNibble As Byte, ByVal LNibble As Byte, ByRef RawData As String)
         Try
-            RawData = RawData & CStr(Convert.ToChar(HNibble * 16 + LNibble))
+            RawData = RawData & Convert.ToChar(HNibble * 16 + LNibble)
         Catch ex As Exception
             ShowError(StringTable.Text104, ex)
         End Try
@@ -462,10 +461,10 @@ Public Class BinaryCodec
             If myString Is Nothing Then myString = ""
             For i As Integer = 0 To Length - 1
                 If (i < myString.Length) Then
-                    tmp = CChar(myString.Chars(i))
+                    tmp = myString.Chars(i)
                 Else : tmp = Chr(0)
                 End If
-                RawData &= CStr(tmp)
+                RawData &= tmp
             Next
 
         Catch ex As Exception
@@ -477,43 +476,28 @@ Public Class BinaryCodec
     ''' BitNumber is a mask such as Bit3, not a bit index, and may hold several bits.
     ''' </summary>
     Public Shared Sub SetBit(ByRef BitSource As Long, ByVal BitNumber As Long, ByVal BitValue As Boolean)
-        Dim myInteger As Long = Nothing
-        myInteger = BitSource
         If BitValue = True Then
-            myInteger = myInteger Or BitNumber
+            BitSource = BitSource Or BitNumber
         Else
-            Dim ClearMask As Long = Nothing
-            ClearMask = (Not BitNumber)
-            myInteger = ClearMask And myInteger
+            BitSource = (Not BitNumber) And BitSource
         End If
-        BitSource = myInteger
     End Sub
 
     Public Shared Sub SetBit(ByRef BitSource As Integer, ByVal BitNumber As Integer, ByVal BitValue As Boolean)
-        Dim myInteger As Integer = Nothing
-        myInteger = BitSource
         If BitValue = True Then
-            myInteger = myInteger Or BitNumber
+            BitSource = BitSource Or BitNumber
         Else
-            Dim ClearMask As Integer = Nothing
-            ClearMask = (Not BitNumber)
-            myInteger = ClearMask And myInteger
+            BitSource = (Not BitNumber) And BitSource
         End If
-        BitSource = myInteger
     End Sub
 
     Public Shared Sub SetBit(ByRef BitSource As Byte, ByVal BitNumber As Byte, ByVal BitValue As Boolean)
-        Dim myInteger As Byte = Nothing
-        myInteger = BitSource
         If BitValue = True Then
-            myInteger = myInteger Or BitNumber
+            BitSource = BitSource Or BitNumber
         Else
-            Dim ClearMask As Byte = Nothing
             ' E.g. clearing Bit1 in 0F (hex) gives 0D (hex).
-            ClearMask = (255 Xor BitNumber)
-            myInteger = ClearMask And myInteger
+            BitSource = (255 Xor BitNumber) And BitSource
         End If
-        BitSource = myInteger
     End Sub
 
     ''' <summary>
@@ -522,9 +506,8 @@ Public Class BinaryCodec
     Public Shared Function IsBitSet(ByVal Bitsource As Long, ByVal BitNumber As Long) As Boolean
         Dim MaskedValue As Long = Nothing
         Dim BitValue As Boolean = Nothing
-        Dim TestMask As Long = BitNumber
-        MaskedValue = (Bitsource And TestMask)
-        If MaskedValue = TestMask Then
+        MaskedValue = (Bitsource And BitNumber)
+        If MaskedValue = BitNumber Then
             BitValue = True
         Else : BitValue = False
         End If
@@ -534,9 +517,8 @@ Public Class BinaryCodec
     Public Shared Function IsBitSet(ByVal Bitsource As Integer, ByVal BitNumber As Integer) As Boolean
         Dim MaskedValue As Integer = Nothing
         Dim BitValue As Boolean = Nothing
-        Dim TestMask As Integer = BitNumber
-        MaskedValue = (Bitsource And TestMask)
-        If MaskedValue = TestMask Then
+        MaskedValue = (Bitsource And BitNumber)
+        If MaskedValue = BitNumber Then
             BitValue = True
         Else : BitValue = False
         End If
@@ -546,9 +528,8 @@ Public Class BinaryCodec
     Public Shared Function IsBitSet(ByVal Bitsource As Byte, ByVal BitNumber As Byte) As Boolean
         Dim MaskedValue As Byte = Nothing
         Dim BitValue As Boolean = Nothing
-        Dim TestMask As Byte = BitNumber
-        MaskedValue = (Bitsource And TestMask)
-        If MaskedValue = TestMask Then
+        MaskedValue = (Bitsource And BitNumber)
+        If MaskedValue = BitNumber Then
             BitValue = True
         Else : BitValue = False
         End If
