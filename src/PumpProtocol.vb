@@ -262,7 +262,7 @@ Public Class PumpProtocol
         Public Function TicksToFrequency(ByVal time As Integer) As Double
             Dim result As Double = 0
 
-            result = CDbl(iRwCountReal)
+            result = iRwCountReal
             result = result / time
 
             result = result / 2
@@ -289,7 +289,7 @@ Public Class PumpProtocol
         Public Function RawToTemperature(ByVal temperature As Integer) As Double
             Dim result As Double = 0
 
-            result = CDbl(temperature)
+            result = temperature
             result /= iTemperatureMax
 
             Return result
@@ -310,8 +310,8 @@ Public Class PumpProtocol
         Public Function RawToSeconds(ByVal time As Integer) As Double
             Dim result As Double = 0
 
-            result = CDbl(time)
-            result /= CDbl(10)
+            result = time
+            result /= 10
 
             Return result
         End Function
@@ -468,8 +468,8 @@ Public Class PumpProtocol
         Public Function ByteToPercent(ByVal data As Byte) As Double
             Dim result As Double = 0
 
-            result = CDbl(data)
-            result /= CDbl(255) / 100
+            result = data
+            result /= 255 / 100
 
             Return result
         End Function
@@ -479,10 +479,10 @@ Public Class PumpProtocol
 
             ' The value is scaled, then clamped to 0..255 before CByte, so out-of-range
             ' percentages never throw. Example: 50 gives 127.5, truncated to 127.
-            data *= CDbl(255) / 100
+            data *= 255 / 100
 
-            If data > CDbl(255) Then
-                data = CDbl(255)
+            If data > 255 Then
+                data = 255
             End If
             If data < 0 Then
                 data = 0
@@ -1178,15 +1178,15 @@ Public Class PumpProtocol
                     statusState.Flag4 = False
                     statusState.Flag5 = False
                 Else
-                    statusState.Flag1 = BinaryCodec.IsBitSet(CLng(sen_statusRegister), 1L)
-                    statusState.Flag2 = BinaryCodec.IsBitSet(CLng(sen_statusRegister), 2L)
-                    statusState.Flag4 = BinaryCodec.IsBitSet(CLng(sen_statusRegister), 8L)
-                    statusState.Flag5 = BinaryCodec.IsBitSet(CLng(sen_statusRegister), 16L)
+                    statusState.Flag1 = BinaryCodec.IsBitSet(sen_statusRegister, BinaryCodec.Bit0)
+                    statusState.Flag2 = BinaryCodec.IsBitSet(sen_statusRegister, BinaryCodec.Bit1)
+                    statusState.Flag4 = BinaryCodec.IsBitSet(sen_statusRegister, BinaryCodec.Bit3)
+                    statusState.Flag5 = BinaryCodec.IsBitSet(sen_statusRegister, BinaryCodec.Bit4)
                 End If
-                statusState.Flag3 = BinaryCodec.IsBitSet(CLng(sen_statusRegister), 4L)
-                statusState.Flag6 = BinaryCodec.IsBitSet(CLng(sen_statusRegister), 32L)
-                statusState.Flag7 = BinaryCodec.IsBitSet(CLng(sen_statusRegister), 64L)
-                statusState.Flag8 = BinaryCodec.IsBitSet(CLng(sen_statusRegister), 128L)
+                statusState.Flag3 = BinaryCodec.IsBitSet(sen_statusRegister, BinaryCodec.Bit2)
+                statusState.Flag6 = BinaryCodec.IsBitSet(sen_statusRegister, BinaryCodec.Bit5)
+                statusState.Flag7 = BinaryCodec.IsBitSet(sen_statusRegister, BinaryCodec.Bit6)
+                statusState.Flag8 = BinaryCodec.IsBitSet(sen_statusRegister, BinaryCodec.Bit7)
                 ' StatusFlags2 is a Structure, so the caller gets a copy, and changing it does not
                 ' change this message.
                 Return statusState
@@ -1195,9 +1195,9 @@ Public Class PumpProtocol
 
         Public ReadOnly Property SensorFlags() As SensorFlags2
             Get
-                sensorState.Input1 = BinaryCodec.IsBitSet(CLng(sen_sensorRegister), 1L)
-                sensorState.Input2 = BinaryCodec.IsBitSet(CLng(sen_sensorRegister), 2L)
-                sensorState.Input3 = BinaryCodec.IsBitSet(CLng(sen_sensorRegister), 4L)
+                sensorState.Input1 = BinaryCodec.IsBitSet(sen_sensorRegister, BinaryCodec.Bit0)
+                sensorState.Input2 = BinaryCodec.IsBitSet(sen_sensorRegister, BinaryCodec.Bit1)
+                sensorState.Input3 = BinaryCodec.IsBitSet(sen_sensorRegister, BinaryCodec.Bit2)
                 Return sensorState
             End Get
         End Property
@@ -1378,27 +1378,22 @@ Public Class PumpProtocol
 #End Region
 
         Private Function ConvertPressure(ByVal value As Integer) As Double
-            Dim result As Double = value / dPressureDivisor
-            Return result
+            Return value / dPressureDivisor
         End Function
 
         Private Function ConvertTemperature(ByVal value As Integer) As Double
-            Dim result As Double = value / dTemperatureDivisor
-            Return result
+            Return value / dTemperatureDivisor
         End Function
 
         Private Function ConvertVoltage(ByVal value As Integer) As Double
-            Dim result As Double = value * dVoltageFactor
-            Return result
+            Return value * dVoltageFactor
         End Function
 
         ''' <summary>
         ''' Example: 1,677,720 gives 10.
         ''' </summary>
         Private Function ConvertPressureRaw(ByVal value As Long) As Double
-            Dim result As Double = 167772
-            result = value / result
-            Return result
+            Return value / 167772
         End Function
 
         Public Structure StatusFlags2
@@ -1657,33 +1652,33 @@ Public Class PumpProtocol
         Public Property ValveSettings() As ValveFlags
             Get
                 ' Only bit &H01 is mapped; the other bits of the byte are not exposed.
-                valveState.ValveOpen = BinaryCodec.IsBitSet(CLng(app_valveByte), 1L)
+                valveState.ValveOpen = BinaryCodec.IsBitSet(app_valveByte, BinaryCodec.Bit0)
                 Return valveState
             End Get
             Set(ByVal Value As ValveFlags)
                 valveState = Value
-                BinaryCodec.SetBit(app_valveByte, CByte(1), valveState.ValveOpen)
+                BinaryCodec.SetBit(app_valveByte, BinaryCodec.Bit0, valveState.ValveOpen)
             End Set
         End Property
 
         Public Property RelaySettings() As RelayFlags
             Get
-                relayState.Relay1 = BinaryCodec.IsBitSet(CLng(app_relayByte), 1L)
-                relayState.Relay2 = BinaryCodec.IsBitSet(CLng(app_relayByte), 2L)
-                relayState.Relay3 = BinaryCodec.IsBitSet(CLng(app_relayByte), 4L)
-                relayState.Relay4 = BinaryCodec.IsBitSet(CLng(app_relayByte), 8L)
-                relayState.Relay5 = BinaryCodec.IsBitSet(CLng(app_relayByte), 16L)
-                relayState.Relay6 = BinaryCodec.IsBitSet(CLng(app_relayByte), 32L)
+                relayState.Relay1 = BinaryCodec.IsBitSet(app_relayByte, BinaryCodec.Bit0)
+                relayState.Relay2 = BinaryCodec.IsBitSet(app_relayByte, BinaryCodec.Bit1)
+                relayState.Relay3 = BinaryCodec.IsBitSet(app_relayByte, BinaryCodec.Bit2)
+                relayState.Relay4 = BinaryCodec.IsBitSet(app_relayByte, BinaryCodec.Bit3)
+                relayState.Relay5 = BinaryCodec.IsBitSet(app_relayByte, BinaryCodec.Bit4)
+                relayState.Relay6 = BinaryCodec.IsBitSet(app_relayByte, BinaryCodec.Bit5)
                 Return relayState
             End Get
             Set(ByVal Value As RelayFlags)
                 relayState = Value
-                BinaryCodec.SetBit(app_relayByte, CByte(1), relayState.Relay1)
-                BinaryCodec.SetBit(app_relayByte, CByte(2), relayState.Relay2)
-                BinaryCodec.SetBit(app_relayByte, CByte(4), relayState.Relay3)
-                BinaryCodec.SetBit(app_relayByte, CByte(8), relayState.Relay4)
-                BinaryCodec.SetBit(app_relayByte, CByte(16), relayState.Relay5)
-                BinaryCodec.SetBit(app_relayByte, CByte(32), relayState.Relay6)
+                BinaryCodec.SetBit(app_relayByte, BinaryCodec.Bit0, relayState.Relay1)
+                BinaryCodec.SetBit(app_relayByte, BinaryCodec.Bit1, relayState.Relay2)
+                BinaryCodec.SetBit(app_relayByte, BinaryCodec.Bit2, relayState.Relay3)
+                BinaryCodec.SetBit(app_relayByte, BinaryCodec.Bit3, relayState.Relay4)
+                BinaryCodec.SetBit(app_relayByte, BinaryCodec.Bit4, relayState.Relay5)
+                BinaryCodec.SetBit(app_relayByte, BinaryCodec.Bit5, relayState.Relay6)
             End Set
         End Property
 
@@ -1770,45 +1765,45 @@ Public Class PumpProtocol
 
         Public Property AlarmFlags() As AlarmFlags2
             Get
-                alarmState.Alarm1 = BinaryCodec.IsBitSet(CLng(app_alarmByte), 1L)
-                alarmState.Alarm2 = BinaryCodec.IsBitSet(CLng(app_alarmByte), 2L)
-                alarmState.Alarm3 = BinaryCodec.IsBitSet(CLng(app_alarmByte), 4L)
-                alarmState.Alarm4 = BinaryCodec.IsBitSet(CLng(app_alarmByte), 8L)
-                alarmState.Alarm5 = BinaryCodec.IsBitSet(CLng(app_alarmByte), 16L)
-                alarmState.Alarm6 = BinaryCodec.IsBitSet(CLng(app_alarmByte), 32L)
-                alarmState.Alarm7 = BinaryCodec.IsBitSet(CLng(app_alarmByte), 64L)
-                alarmState.Alarm8 = BinaryCodec.IsBitSet(CLng(app_alarmByte), 128L)
+                alarmState.Alarm1 = BinaryCodec.IsBitSet(app_alarmByte, BinaryCodec.Bit0)
+                alarmState.Alarm2 = BinaryCodec.IsBitSet(app_alarmByte, BinaryCodec.Bit1)
+                alarmState.Alarm3 = BinaryCodec.IsBitSet(app_alarmByte, BinaryCodec.Bit2)
+                alarmState.Alarm4 = BinaryCodec.IsBitSet(app_alarmByte, BinaryCodec.Bit3)
+                alarmState.Alarm5 = BinaryCodec.IsBitSet(app_alarmByte, BinaryCodec.Bit4)
+                alarmState.Alarm6 = BinaryCodec.IsBitSet(app_alarmByte, BinaryCodec.Bit5)
+                alarmState.Alarm7 = BinaryCodec.IsBitSet(app_alarmByte, BinaryCodec.Bit6)
+                alarmState.Alarm8 = BinaryCodec.IsBitSet(app_alarmByte, BinaryCodec.Bit7)
                 Return alarmState
             End Get
             Set(ByVal Value As AlarmFlags2)
                 alarmState = Value
-                BinaryCodec.SetBit(app_alarmByte, CByte(1), alarmState.Alarm1)
-                BinaryCodec.SetBit(app_alarmByte, CByte(2), alarmState.Alarm2)
-                BinaryCodec.SetBit(app_alarmByte, CByte(4), alarmState.Alarm3)
-                BinaryCodec.SetBit(app_alarmByte, CByte(8), alarmState.Alarm4)
-                BinaryCodec.SetBit(app_alarmByte, CByte(16), alarmState.Alarm5)
-                BinaryCodec.SetBit(app_alarmByte, CByte(32), alarmState.Alarm6)
-                BinaryCodec.SetBit(app_alarmByte, CByte(64), alarmState.Alarm7)
-                BinaryCodec.SetBit(app_alarmByte, CByte(128), alarmState.Alarm8)
+                BinaryCodec.SetBit(app_alarmByte, BinaryCodec.Bit0, alarmState.Alarm1)
+                BinaryCodec.SetBit(app_alarmByte, BinaryCodec.Bit1, alarmState.Alarm2)
+                BinaryCodec.SetBit(app_alarmByte, BinaryCodec.Bit2, alarmState.Alarm3)
+                BinaryCodec.SetBit(app_alarmByte, BinaryCodec.Bit3, alarmState.Alarm4)
+                BinaryCodec.SetBit(app_alarmByte, BinaryCodec.Bit4, alarmState.Alarm5)
+                BinaryCodec.SetBit(app_alarmByte, BinaryCodec.Bit5, alarmState.Alarm6)
+                BinaryCodec.SetBit(app_alarmByte, BinaryCodec.Bit6, alarmState.Alarm7)
+                BinaryCodec.SetBit(app_alarmByte, BinaryCodec.Bit7, alarmState.Alarm8)
             End Set
         End Property
 
         Public Property WarningFlags() As WarningFlags2
             Get
-                warningState.Warning1 = BinaryCodec.IsBitSet(CLng(app_warningByte), 1L)
-                warningState.Warning2 = BinaryCodec.IsBitSet(CLng(app_warningByte), 2L)
-                warningState.Warning3 = BinaryCodec.IsBitSet(CLng(app_warningByte), 4L)
-                warningState.Warning4 = BinaryCodec.IsBitSet(CLng(app_warningByte), 8L)
-                warningState.Warning5 = BinaryCodec.IsBitSet(CLng(app_warningByte), 16L)
+                warningState.Warning1 = BinaryCodec.IsBitSet(app_warningByte, BinaryCodec.Bit0)
+                warningState.Warning2 = BinaryCodec.IsBitSet(app_warningByte, BinaryCodec.Bit1)
+                warningState.Warning3 = BinaryCodec.IsBitSet(app_warningByte, BinaryCodec.Bit2)
+                warningState.Warning4 = BinaryCodec.IsBitSet(app_warningByte, BinaryCodec.Bit3)
+                warningState.Warning5 = BinaryCodec.IsBitSet(app_warningByte, BinaryCodec.Bit4)
                 Return warningState
             End Get
             Set(ByVal Value As WarningFlags2)
                 warningState = Value
-                BinaryCodec.SetBit(app_warningByte, CByte(1), warningState.Warning1)
-                BinaryCodec.SetBit(app_warningByte, CByte(2), warningState.Warning2)
-                BinaryCodec.SetBit(app_warningByte, CByte(4), warningState.Warning3)
-                BinaryCodec.SetBit(app_warningByte, CByte(8), warningState.Warning4)
-                BinaryCodec.SetBit(app_warningByte, CByte(16), warningState.Warning5)
+                BinaryCodec.SetBit(app_warningByte, BinaryCodec.Bit0, warningState.Warning1)
+                BinaryCodec.SetBit(app_warningByte, BinaryCodec.Bit1, warningState.Warning2)
+                BinaryCodec.SetBit(app_warningByte, BinaryCodec.Bit2, warningState.Warning3)
+                BinaryCodec.SetBit(app_warningByte, BinaryCodec.Bit3, warningState.Warning4)
+                BinaryCodec.SetBit(app_warningByte, BinaryCodec.Bit4, warningState.Warning5)
             End Set
         End Property
 
@@ -1856,16 +1851,16 @@ Public Class PumpProtocol
 
         Public Property OperationFlags() As OperationFlags2
             Get
-                operationState.OperationA = BinaryCodec.IsBitSet(CLng(app_operationByte), 1L)
-                operationState.OperationB = BinaryCodec.IsBitSet(CLng(app_operationByte), 2L)
-                operationState.OperationC = BinaryCodec.IsBitSet(CLng(app_operationByte), 4L)
+                operationState.OperationA = BinaryCodec.IsBitSet(app_operationByte, BinaryCodec.Bit0)
+                operationState.OperationB = BinaryCodec.IsBitSet(app_operationByte, BinaryCodec.Bit1)
+                operationState.OperationC = BinaryCodec.IsBitSet(app_operationByte, BinaryCodec.Bit2)
                 Return operationState
             End Get
             Set(ByVal Value As OperationFlags2)
                 operationState = Value
-                BinaryCodec.SetBit(app_operationByte, CByte(1), operationState.OperationA)
-                BinaryCodec.SetBit(app_operationByte, CByte(2), operationState.OperationB)
-                BinaryCodec.SetBit(app_operationByte, CByte(4), operationState.OperationC)
+                BinaryCodec.SetBit(app_operationByte, BinaryCodec.Bit0, operationState.OperationA)
+                BinaryCodec.SetBit(app_operationByte, BinaryCodec.Bit1, operationState.OperationB)
+                BinaryCodec.SetBit(app_operationByte, BinaryCodec.Bit2, operationState.OperationC)
             End Set
         End Property
 
