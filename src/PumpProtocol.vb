@@ -114,20 +114,20 @@ Public Class PumpProtocol
         Dim fileInfo As New System.IO.FileInfo(firmwareFile)
 
         'read file 
-        Dim fileLength As Integer = 7168 '128 * 56
-        Dim tmpStore1 As Byte() = Nothing
-        Dim tmpStore2 As Byte() = Nothing
+        Dim imageLength As Integer = 7168 '128 * 56
+        Dim storedHash As Byte() = Nothing
+        Dim encryptedData As Byte() = Nothing
         ' The decrypted image is always 7168 bytes, which is 112 packets of 64. The hash covers
         ' all 7168 bytes, so if the encrypted part is shorter, the unwritten zero bytes are hashed
         ' too.
-        Dim retBuffer(fileLength - 1) As Byte
+        Dim retBuffer(imageLength - 1) As Byte
 
         Try
             ' The first 64 bytes are the stored SHA-512 digest (512 bits). A file shorter than 64
             ' bytes makes the second count negative, so ReadBytes throws and the catch returns
             ' Nothing.
-            tmpStore1 = binaryReader.ReadBytes(64)
-            tmpStore2 = binaryReader.ReadBytes(CInt(fileInfo.Length) - 64)
+            storedHash = binaryReader.ReadBytes(64)
+            encryptedData = binaryReader.ReadBytes(CInt(fileInfo.Length) - 64)
         Catch
             Return Nothing
         Finally
@@ -145,7 +145,7 @@ Public Class PumpProtocol
 
         ' TransformBlock needs the encrypted length to be a whole number of cipher blocks and at
         ' most 7168 bytes. Neither case is inside the Try, so a bad length throws to the caller.
-        aes.TransformBlock(tmpStore2, 0, CInt(fileInfo.Length) - 64, retBuffer, 0)
+        aes.TransformBlock(encryptedData, 0, CInt(fileInfo.Length) - 64, retBuffer, 0)
 
         'compute hash
         Dim shaM As New System.Security.Cryptography.SHA512Managed
@@ -158,7 +158,7 @@ Public Class PumpProtocol
         ' Every byte of the 64-byte digest is compared, and any single difference rejects the
         ' whole image.
         While counter < hashValue.Length
-            If hashValue(counter) <> tmpStore1(counter) Then
+            If hashValue(counter) <> storedHash(counter) Then
                 hashOk = False
             End If
             counter += 1
@@ -358,21 +358,21 @@ Public Class PumpProtocol
             Return result
         End Function
 
-        Public Function RawToPercent(ByVal time As Integer) As Double
+        Public Function RawToPercent(ByVal rawPercent As Integer) As Double
             Dim result As Double = 0
 
             ' One raw step is 0.01333155, so the byte range 1..255 covers about 0.0133 to 3.40.
-            result = time * dRawDataTemperatureRampSpeed
+            result = rawPercent * dRawDataTemperatureRampSpeed
 
             Return result
         End Function
 
-        Public Function PercentToRaw(ByVal frequency As Double) As Integer
+        Public Function PercentToRaw(ByVal percent As Double) As Integer
             Dim result As Integer = 0
 
             ' The result is clamped to 1..255, so zero, negative or tiny values give 1, never 0.
             ' Example: 1.0 gives 75.
-            result = CInt(Fix(frequency / dRawDataTemperatureRampSpeed))
+            result = CInt(Fix(percent / dRawDataTemperatureRampSpeed))
             If result > 255 Then
                 result = 255
             End If
@@ -2142,9 +2142,9 @@ Public Class PumpProtocol
         ''' Inverse: 284 gives 46,875 / (284 / 60 * 9.9) = 1000 after truncation. Raw 0 makes the
         ''' value infinite and CInt throws.
         ''' </summary>
-        Public Function RawToRpmReference(ByVal rpm As Integer) As Integer
+        Public Function RawToRpmReference(ByVal rawRpm As Integer) As Integer
             Dim result As Integer = 0
-            Dim tmpValue As Double = rpm
+            Dim tmpValue As Double = rawRpm
 
             tmpValue /= 60
             tmpValue *= 9.9
