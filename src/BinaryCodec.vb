@@ -390,7 +390,7 @@ Public Class BinaryCodec
     End Sub
 
     Public Shared Function ReadReversedHighBits(ByVal RawData As String, ByRef PositionCounter As Integer) As Byte
-        Dim UInt12Value As Byte = Nothing
+        Dim NibbleValue As Byte = Nothing
         Dim myByte As Byte = Nothing
         If PositionCounter < RawData.Length Then
             Dim code As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
@@ -399,11 +399,11 @@ Public Class BinaryCodec
             myByte = encodedBytes(0)
             For i As Integer = 4 To 7 'only need the 4 most significant bits of the byte
                 If (myByte And 2 ^ i) = 2 ^ i Then
-                    UInt12Value = CByte(UInt12Value + 2 ^ (i - 4))
+                    NibbleValue = CByte(NibbleValue + 2 ^ (i - 4))
                 End If
             Next i
             PositionCounter += 1
-            Return UInt12Value
+            Return NibbleValue
         Else
             Return Nothing
         End If
@@ -413,16 +413,16 @@ Public Class BinaryCodec
     ''' Does not advance PositionCounter.
     ''' </summary>
     Public Shared Function ReadReversedLowBits(ByVal RawData As String, ByRef PositionCounter As Integer) As Byte
-        Dim UInt12Value As Byte = Nothing
+        Dim NibbleValue As Byte = Nothing
         Dim myByte As Byte = Nothing
         If PositionCounter < RawData.Length Then
             myByte = System.Text.Encoding.GetEncoding(1252).GetBytes(RawData.Substring(PositionCounter, 1))(0)
             For i As Integer = 0 To 3
                 If (myByte And 2 ^ i) = 2 ^ i Then
-                    UInt12Value = CByte(UInt12Value + 2 ^ i)
+                    NibbleValue = CByte(NibbleValue + 2 ^ i)
                 End If
             Next i
-            Return UInt12Value
+            Return NibbleValue
         Else
             Return Nothing
         End If
@@ -543,13 +543,10 @@ Public Class BinaryCodec
     Public Shared Sub ShowError(ByVal moduleName As String, ByVal e As System.Exception)
         Dim errMsg As String = Nothing
         Dim errTitle As String = Nothing
-        Try
-            errMsg = StringTable.Text108 & e.Message & StringTable.Text110 & moduleName & StringTable.Text112 & e.TargetSite.Name
-            errTitle = StringTable.Text114
-            MessageBox.Show(errMsg, errTitle, MessageBoxButtons.OK)
-            Debug.Write(errMsg)
-        Finally
-        End Try
+        errMsg = StringTable.Text108 & e.Message & StringTable.Text110 & moduleName & StringTable.Text112 & e.TargetSite.Name
+        errTitle = StringTable.Text114
+        MessageBox.Show(errMsg, errTitle, MessageBoxButtons.OK)
+        Debug.Write(errMsg)
     End Sub
 
     Public Enum ByteOrder
